@@ -46,7 +46,7 @@ Partial Public Class FMap
                 streamReader.Close()
                 'Obtener valores vivos
                 'Cuantos items
-                Dim x_cuenta As Integer = (Linq.Enumerable.Count(JObject.Parse(responseData)("pilots")) - 1)
+                Dim x_cuenta As Integer = (System.Linq.Enumerable.Count(JObject.Parse(responseData)("pilots")) - 1)
                 Dim x As Integer = 0
                 While x <= x_cuenta
                     Dim p_vuelo As New GenMapData

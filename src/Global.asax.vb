@@ -13,6 +13,7 @@ Public Class Global_asax
         ' Se desencadena cuando se inicia la aplicación
 
         AreaRegistration.RegisterAllAreas()
+        FilterConfig.RegisterGlobalFilters(GlobalFilters.Filters)
         RouteConfig.RegisterRoutes(RouteTable.Routes)
         RouteConfig2.RegisterRoutes(RouteTable.Routes)
         BundleConfig.RegisterBundles(BundleTable.Bundles)

@@ -1,0 +1,46 @@
+#!/usr/bin/env bash
+# bash run.sh start : builds the site and serves it on http://127.0.0.1:8080 with its stand-ins, until stopped.
+# bash run.sh test  : builds, starts the same, runs the tests in tests/, stops what it started.
+set -euo pipefail
+root=$(cd "$(dirname "$0")" && pwd)
+run="$root/.run"
+mkdir -p "$run/nginx"
+pids=()
+stop() { for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
+trap stop EXIT INT TERM
+
+dotnet build "$root/src/TestMaster.vbproj" -nologo -v q
+
+cat > "$run/nginx.conf" <<CONF
+daemon off;
+pid $run/nginx/nginx.pid;
+error_log $run/nginx/error.log;
+events {}
+http {
+  access_log off;
+  client_body_temp_path $run/nginx; fastcgi_temp_path $run/nginx; proxy_temp_path $run/nginx;
+  uwsgi_temp_path $run/nginx; scgi_temp_path $run/nginx;
+  server {
+    listen 127.0.0.1:8080;
+    root $root/src;
+    location / {
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO "";
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_pass 127.0.0.1:9001;
+    }
+  }
+}
+CONF
+fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9001 > "$run/mono.log" 2>&1 & pids+=($!)
+nginx -c "$run/nginx.conf" & pids+=($!)
+
+for i in $(seq 1 60); do
+  curl -sf -o /dev/null "http://127.0.0.1:8080/Scripts/bootstrap.js" && break; sleep 1
+done
+
+if [ "${1:-start}" = test ]; then
+  dotnet test "$root/tests/Tests.vbproj" -nologo
+else
+  echo "Serving http://127.0.0.1:8080/ (Ctrl+C stops)"; wait
+fi

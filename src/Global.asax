@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="TestMaster.Global_asax" %>

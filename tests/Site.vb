@@ -1,0 +1,61 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Text.RegularExpressions
+
+''' <summary>A browser for the started site: cookies, redirects, and form postbacks.</summary>
+Public Class Site
+    Public Const Root As String = "http://127.0.0.1:8080/"
+    Public ReadOnly Cookies As New CookieContainer()
+    Private ReadOnly client As HttpClient
+    Public Html As String = ""
+    Public Url As Uri
+
+    Public Sub New()
+        client = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies}) With {.BaseAddress = New Uri(Root)}
+    End Sub
+
+    Public Function [Get](path As String) As String
+        Return Send(New HttpRequestMessage(HttpMethod.Get, path))
+    End Function
+
+    Public Function Post(path As String, fields As IEnumerable(Of KeyValuePair(Of String, String))) As String
+        Return Send(New HttpRequestMessage(HttpMethod.Post, path) With {.Content = New FormUrlEncodedContent(fields)})
+    End Function
+
+    Private Function Send(request As HttpRequestMessage) As String
+        Dim response = client.SendAsync(request).Result
+        Url = response.RequestMessage.RequestUri
+        Html = response.Content.ReadAsStringAsync().Result
+        Return Html
+    End Function
+
+    ''' <summary>Posts the current page's form back as a full postback: its fields, the changes given, and the
+    ''' button or event target (a name that starts with "$" is an __EVENTTARGET).</summary>
+    Public Function PostBack(button As String, ParamArray changes() As String) As String
+        Dim fields As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(Html, "<input[^>]*>")
+            Dim name = Attr(m.Value, "name"), type = If(Attr(m.Value, "type"), "text")
+            If name Is Nothing OrElse type = "submit" OrElse (type = "checkbox" AndAlso Not m.Value.Contains("checked")) Then Continue For
+            fields(name) = WebUtility.HtmlDecode(If(Attr(m.Value, "value"), ""))
+        Next
+        For Each m As Match In Regex.Matches(Html, "<select[^>]*name=""([^""]+)""[\s\S]*?</select>")
+            Dim selected = Regex.Match(m.Value, "<option selected=""selected"" value=""([^""]*)""")
+            fields(m.Groups(1).Value) = selected.Groups(1).Value
+        Next
+        For i = 0 To changes.Length - 1 Step 2
+            fields(changes(i)) = changes(i + 1)
+        Next
+        If button.StartsWith("$") Then
+            fields("__EVENTTARGET") = button.Substring(1)
+        Else
+            fields(button) = "x"
+        End If
+        Dim action = WebUtility.HtmlDecode(Attr(Regex.Match(Html, "<form[^>]*>").Value, "action"))
+        Return Post(New Uri(Url, action).ToString(), fields)
+    End Function
+
+    Private Shared Function Attr(tag As String, name As String) As String
+        Dim m = Regex.Match(tag, "\s" & name & "=""([^""]*)""")
+        Return If(m.Success, m.Groups(1).Value, Nothing)
+    End Function
+End Class
