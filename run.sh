@@ -9,7 +9,10 @@ pids=()
 stop() { for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
 trap stop EXIT INT TERM
 
-dotnet build "$root/src/TestMaster.vbproj" -nologo -v q
+for p in src/TestMaster.vbproj stubs/SqlServer/SqlServer.vbproj; do dotnet build "$root/$p" -nologo -v q; done
+[ "${1:-start}" = test ] && rm -f "$run/testmaster.db"
+export TESTMASTER_DB="$run/testmaster.db"
+dotnet "$root/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" "$TESTMASTER_DB" "$root/src/App_Data/Schema.sql" & pids+=($!)
 
 cat > "$run/nginx.conf" <<CONF
 daemon off;

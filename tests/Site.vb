@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
+Imports Microsoft.Data.Sqlite
 
 ''' <summary>A browser for the started site: cookies, redirects, and form postbacks.</summary>
 Public Class Site
@@ -52,6 +53,30 @@ Public Class Site
         End If
         Dim action = WebUtility.HtmlDecode(Attr(Regex.Match(Html, "<form[^>]*>").Value, "action"))
         Return Post(New Uri(Url, action).ToString(), fields)
+    End Function
+
+    Public Function SignedIn() As Boolean
+        Return Cookies.GetCookies(New Uri(Root)).Any(Function(c) c.Name.EndsWith("AUTH"))
+    End Function
+
+    ''' <summary>The first row of a query on the SQL Server stand-in's database file (run.sh names it).</summary>
+    Public Shared Function Row(sql As String, ParamArray args() As Object) As Object()
+        Using db As New SqliteConnection("Data Source=" & Environment.GetEnvironmentVariable("TESTMASTER_DB"))
+            db.Open()
+            db.CreateFunction(Of String)("newid", Function() Guid.NewGuid().ToString())
+            db.CreateFunction(Of String)("getdate", Function() DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            Dim cmd = db.CreateCommand()
+            cmd.CommandText = sql
+            For i = 0 To args.Length - 1
+                cmd.Parameters.AddWithValue("$" & i, args(i))
+            Next
+            Using reader = cmd.ExecuteReader()
+                If Not reader.Read() Then Return Nothing
+                Dim values(reader.FieldCount - 1) As Object
+                reader.GetValues(values)
+                Return values
+            End Using
+        End Using
     End Function
 
     Private Shared Function Attr(tag As String, name As String) As String
