@@ -9,9 +9,13 @@ pids=()
 stop() { for p in "${pids[@]}"; do kill "$p" 2>/dev/null || true; done; wait 2>/dev/null || true; }
 trap stop EXIT INT TERM
 
-for p in src/TestMaster.vbproj stubs/SqlServer/SqlServer.vbproj; do dotnet build "$root/$p" -nologo -v q; done
-[ "${1:-start}" = test ] && rm -f "$run/testmaster.db"
-export TESTMASTER_DB="$run/testmaster.db"
+for p in src/TestMaster.vbproj stubs/SqlServer/SqlServer.vbproj stubs/Vatsim/Vatsim.vbproj; do dotnet build "$root/$p" -nologo -v q; done
+export TESTMASTER_DB="$run/testmaster.db" VATSIM_DATA="$root/stubs/Vatsim/vatsim.json"
+if [ "${1:-start}" = test ]; then
+  # Tests start from an empty database and a copy of the network's data that they may change.
+  rm -f "$TESTMASTER_DB"; cp "$VATSIM_DATA" "$run/vatsim.json"; VATSIM_DATA="$run/vatsim.json"
+fi
+dotnet "$root/stubs/Vatsim/bin/Debug/net10.0/Vatsim.dll" "$VATSIM_DATA" & pids+=($!)
 dotnet "$root/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" "$TESTMASTER_DB" "$root/src/App_Data/Schema.sql" & pids+=($!)
 
 cat > "$run/nginx.conf" <<CONF

@@ -30,7 +30,7 @@ Partial Public Class FMap
     ''' hidden fields the map script reads. If no pilot matches, the fields stay as they were.
     ''' </summary>
     Private Function TestearValores()
-        Dim strURL_web_Data = "https://data.vatsim.net/v3/vatsim-data.json"
+        Dim strURL_web_Data = ConfigurationManager.AppSettings("vatsimdata") & "v3/vatsim-data.json"
         Dim resp As HttpWebResponse = Nothing
         Dim req_web_Data As HttpWebRequest = WebRequest.Create(strURL_web_Data)
 

@@ -26,7 +26,7 @@ Public Class JsonParse
         If Not IsPostBack Then
             Dim str As String = Request.QueryString("vid")
             If IsNothing(str) Then
-                Response.Redirect("unauthorize.html")
+                Response.Redirect("Unauthorize.html")
                 Exit Sub
             End If
             ' Blanking every Label first means a failed fetch shows empty fields rather than the

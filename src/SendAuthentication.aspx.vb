@@ -16,7 +16,7 @@ Public Class SendAuthentication
         Session("DiscordId") = DiscordId
         Dim errormsg As String = String.Empty
 
-        Response.Redirect("https://auth.vatsim.net/oauth/authorize?client_id=YOUR_CLIENT_ID&redirect_uri=https%3A%2F%2Fcallsigns.example%2FVatAuthentication&response_type=code&scope=full_name+vatsim_details+email+country")
+        Response.Redirect(System.Configuration.ConfigurationManager.AppSettings("vatsimauth") & "oauth/authorize?client_id=YOUR_CLIENT_ID&redirect_uri=" & Uri.EscapeDataString(System.Configuration.ConfigurationManager.AppSettings("siteurl")) & "VatAuthentication&response_type=code&scope=full_name+vatsim_details+email+country")
         Return True
     End Function
 

@@ -26,7 +26,7 @@ Public Class ServiceOperations
         Try
             dataAdapterCountry.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
-                Dim request As HttpWebRequest = WebRequest.Create("https://api.vatsim.net/api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/")
+                Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/")
                 request.Method = "GET"
                 request.ContentType = "application/json"
 
@@ -58,7 +58,7 @@ Public Class ServiceOperations
         Try
             dataAdapterCountry.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
-                Dim request As HttpWebRequest = WebRequest.Create("https://api.vatsim.net/api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/rating_times/")
+                Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/rating_times/")
                 request.Method = "GET"
                 request.ContentType = "application/json"
 
@@ -90,7 +90,7 @@ Public Class ServiceOperations
         Try
             dataAdapterCountry.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
-                Dim request As HttpWebRequest = WebRequest.Create("https://api.vatsim.net/api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/flight_plans/?page=1&page_size=1")
+                Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/flight_plans/?page=1&page_size=1")
                 request.Method = "GET"
                 request.ContentType = "application/json"
 
@@ -117,7 +117,7 @@ Public Class ServiceOperations
         Dim info = String.Empty
 
         Try
-            Dim request As HttpWebRequest = WebRequest.Create("https://api.vatsim.net/api/facilities/")
+            Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/facilities/")
             request.Method = "GET"
             request.ContentType = "application/json"
 
@@ -146,7 +146,7 @@ Public Class ServiceOperations
         Try
             dataAdapterCountry.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
-                Dim request As HttpWebRequest = WebRequest.Create("https://api.vatsim.net/api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/flight_plans/")
+                Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/flight_plans/")
                 request.Method = "GET"
                 request.ContentType = "application/json"
 
@@ -178,7 +178,7 @@ Public Class ServiceOperations
         Try
             dataAdapterCountry.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
-                Dim request As HttpWebRequest = WebRequest.Create("https://api.vatsim.net/api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/atcsessions/")
+                Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/atcsessions/")
                 request.Method = "GET"
                 request.ContentType = "application/json"
 
@@ -210,7 +210,7 @@ Public Class ServiceOperations
         Try
             dataAdapterCountry.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
-                Dim request As HttpWebRequest = WebRequest.Create("https://api.vatsim.net/api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/atcsessions/?page=1&page_size=1")
+                Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/atcsessions/?page=1&page_size=1")
                 request.Method = "GET"
                 request.ContentType = "application/json"
 
@@ -237,7 +237,7 @@ Public Class ServiceOperations
         Dim info = String.Empty
 
         Try
-            Dim request As HttpWebRequest = WebRequest.Create("https://data.vatsim.net/v3/vatsim-data.json")
+            Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimdata") & "v3/vatsim-data.json")
             request.Method = "GET"
             request.ContentType = "application/json"
 

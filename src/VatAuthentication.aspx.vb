@@ -28,10 +28,10 @@ Public Class VatAuthentication
         rqBuilder = "grant_type=authorization_code"
         rqBuilder = rqBuilder & "&client_id=YOUR_CLIENT_ID"
         rqBuilder = rqBuilder & "&client_secret=YOUR_CLIENT_SECRET"
-        rqBuilder = rqBuilder & "&redirect_uri=https://callsigns.example/VatAuthentication"
+        rqBuilder = rqBuilder & "&redirect_uri=" & ConfigurationManager.AppSettings("siteurl") & "VatAuthentication"
         rqBuilder = rqBuilder & "&code=" & Request.QueryString("code")
 
-        Dim wr As HttpWebRequest = WebRequest.Create("https://auth.vatsim.net/oauth/token")
+        Dim wr As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimauth") & "oauth/token")
         wr.Method = "POST"
         wr.ContentType = "application/x-www-form-urlencoded"
         Dim sw As StreamWriter = New StreamWriter(wr.GetRequestStream)
@@ -52,7 +52,7 @@ Public Class VatAuthentication
                 Dim jsonobj As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(jsonresponse)
                 Dim token As String = CType(jsonobj.Item("access_token"), String)
 
-                Dim request As HttpWebRequest = WebRequest.Create("https://auth.vatsim.net/api/user")
+                Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimauth") & "api/user")
                 request.Method = "GET"
                 request.ContentType = "application/x-www-form-urlencoded"
                 request.Accept = "application/json"

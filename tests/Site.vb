@@ -55,6 +55,14 @@ Public Class Site
         Return Post(New Uri(Url, action).ToString(), fields)
     End Function
 
+    ''' <summary>The value of the input, or the text of the element, with this id on the current page.</summary>
+    Public Function Find(id As String) As String
+        Dim input = Regex.Match(Html, "<input[^>]*\sid=""" & id & """[^>]*>")
+        If input.Success Then Return WebUtility.HtmlDecode(If(Attr(input.Value, "value"), ""))
+        Dim element = Regex.Match(Html, "<(\w+)[^>]*\sid=""" & id & """[^>]*>([\s\S]*?)</\1>")
+        Return If(element.Success, WebUtility.HtmlDecode(element.Groups(2).Value), Nothing)
+    End Function
+
     Public Function SignedIn() As Boolean
         Return Cookies.GetCookies(New Uri(Root)).Any(Function(c) c.Name.EndsWith("AUTH"))
     End Function

@@ -26,7 +26,7 @@ Public Class DiscordOperationsController
             If dt.Rows.Count > 0 Then
                 Dim vatid As String = dt.Rows(0)("VATID").ToString
 
-                Dim request As Net.HttpWebRequest = Net.HttpWebRequest.Create("https://api.vatsim.net/api/ratings/" & vatid & "/")
+                Dim request As Net.HttpWebRequest = Net.HttpWebRequest.Create(System.Configuration.ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & vatid & "/")
                 request.Method = "GET"
                 request.ContentType = "application/json"
                 Dim response As HttpWebResponse = request.GetResponse
@@ -57,7 +57,7 @@ Public Class DiscordOperationsController
 
             If dt.Rows.Count > 0 Then
                 Dim vatid As String = dt.Rows(0)("VATID").ToString
-                Dim request As HttpWebRequest = HttpWebRequest.Create("https://api.vatsim.net/api/ratings/" & vatid & "/rating_times/")
+                Dim request As HttpWebRequest = HttpWebRequest.Create(System.Configuration.ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & vatid & "/rating_times/")
                 request.Method = "GET"
                 request.ContentType = "application/json"
                 Dim response As HttpWebResponse = request.GetResponse
