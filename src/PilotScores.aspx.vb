@@ -45,7 +45,7 @@ Public Class PilotScores
                 Session("sortorder") = "DESC"
                 PullGrid()
             Else
-                Response.Redirect("login.aspx")
+                Response.Redirect("Login.aspx")
             End If
         End If
     End Sub

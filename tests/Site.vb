@@ -2,6 +2,10 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
 Imports Microsoft.Data.Sqlite
+Imports Xunit
+
+' The tests share the site's one database, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>A browser for the started site: cookies, redirects, and form postbacks.</summary>
 Public Class Site
@@ -41,6 +45,7 @@ Public Class Site
         Next
         For Each m As Match In Regex.Matches(Html, "<select[^>]*name=""([^""]+)""[\s\S]*?</select>")
             Dim selected = Regex.Match(m.Value, "<option selected=""selected"" value=""([^""]*)""")
+            If Not selected.Success Then selected = Regex.Match(m.Value, "<option value=""([^""]*)""")
             fields(m.Groups(1).Value) = selected.Groups(1).Value
         Next
         For i = 0 To changes.Length - 1 Step 2
@@ -61,6 +66,30 @@ Public Class Site
         If input.Success Then Return WebUtility.HtmlDecode(If(Attr(input.Value, "value"), ""))
         Dim element = Regex.Match(Html, "<(\w+)[^>]*\sid=""" & id & """[^>]*>([\s\S]*?)</\1>")
         Return If(element.Success, WebUtility.HtmlDecode(element.Groups(2).Value), Nothing)
+    End Function
+
+    ''' <summary>The cells of each member row of GridView1 on the current page: edit, delete, ID, callsign,
+    ''' name, network id, pilot, ATC and total hours, chat name.</summary>
+    Public Function MemberRows() As List(Of String())
+        Return Regex.Matches(Html, "<tr>([\s\S]*?)</tr>").Where(Function(r) r.Value.Contains("btnedit")).Select(
+            Function(r) Regex.Matches(r.Value, "<td>([\s\S]*?)</td>").Select(
+                Function(c) WebUtility.HtmlDecode(c.Groups(1).Value).Trim().Replace(ChrW(160), "")).ToArray()).ToList()
+    End Function
+
+    ''' <summary>The name of a button in the grid row that shows this text.</summary>
+    Public Function RowButton(rowText As String, button As String) As String
+        Dim row = Html.Split("<tr>").First(Function(r) r.Contains(rowText))
+        Return Regex.Match(row, "name=""([^""]*\$" & button & ")""").Groups(1).Value
+    End Function
+
+    ''' <summary>A new member row in STATS (rows with the same network id or callsign go first); its ID. Its
+    ''' hours put it on the first page of the member grids, sorted by total hours.</summary>
+    Public Shared Function Member(vatid As String, callsign As String, Optional pilot As Double = 10000, Optional atc As Double = 0,
+                                  Optional email As String = Nothing) As String
+        Row("DELETE FROM STATS WHERE VATID=$0 OR CALLSIGN=$1", vatid, callsign)
+        Row("INSERT INTO STATS(VATID,CALLSIGN,FULLNAME,EMAIL,DISCORD,HRS_PILOT,HRS_ATC) VALUES($0,$1,$2,$3,$4,$5,$6)",
+            vatid, callsign, "Member " & vatid, If(email, vatid & "@example.com"), "chat" & vatid, pilot, atc)
+        Return CStr(Row("SELECT ID FROM STATS WHERE VATID=$0", vatid)(0))
     End Function
 
     Public Function SignedIn() As Boolean
