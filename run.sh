@@ -13,9 +13,11 @@ for p in src/TestMaster.vbproj stubs/SqlServer/SqlServer.vbproj stubs/Vatsim/Vat
 export TESTMASTER_DB="$run/testmaster.db" VATSIM_DATA="$root/stubs/Vatsim/vatsim.json"
 if [ "${1:-start}" = test ]; then
   # Tests start from an empty database and a copy of the network's data that they may change.
-  rm -f "$TESTMASTER_DB"; cp "$VATSIM_DATA" "$run/vatsim.json"; VATSIM_DATA="$run/vatsim.json"
+  rm -rf "$TESTMASTER_DB" "$run/maildir"; cp "$VATSIM_DATA" "$run/vatsim.json"; VATSIM_DATA="$run/vatsim.json"
 fi
 dotnet "$root/stubs/Vatsim/bin/Debug/net10.0/Vatsim.dll" "$VATSIM_DATA" & pids+=($!)
+export MAILDIR="$run/maildir"
+/usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$MAILDIR" & pids+=($!)
 dotnet "$root/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" "$TESTMASTER_DB" "$root/src/App_Data/Schema.sql" & pids+=($!)
 
 cat > "$run/nginx.conf" <<CONF

@@ -274,10 +274,6 @@ Valkata:
         End With
 
         Dim Smtp_Server As New SmtpClient
-        Smtp_Server.Host = "smtppro.zoho.com"
-        Smtp_Server.EnableSsl = True
-        Smtp_Server.Port = 587
-        Smtp_Server.Credentials = New System.Net.NetworkCredential("mailer@torvevia.example", "YOUR_SMTP_PASSWORD")
         Try
             Smtp_Server.Send(msg)
             Smtp_Server.Send(msg1)

@@ -40,7 +40,7 @@ Public Class Site
         Dim fields As New Dictionary(Of String, String)
         For Each m As Match In Regex.Matches(Html, "<input[^>]*>")
             Dim name = Attr(m.Value, "name"), type = If(Attr(m.Value, "type"), "text")
-            If name Is Nothing OrElse type = "submit" OrElse (type = "checkbox" AndAlso Not m.Value.Contains("checked")) Then Continue For
+            If name Is Nothing OrElse type = "submit" OrElse (type = "checkbox" AndAlso Not m.Value.Contains("checked")) OrElse m.Value.Contains("disabled=") Then Continue For
             fields(name) = WebUtility.HtmlDecode(If(Attr(m.Value, "value"), ""))
         Next
         For Each m As Match In Regex.Matches(Html, "<select[^>]*name=""([^""]+)""[\s\S]*?</select>")
