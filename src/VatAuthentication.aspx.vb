@@ -77,7 +77,7 @@ Public Class VatAuthentication
                 Dim ratingShort = CType(jsonobj1.Item("data")("vatsim")("rating")("short"), String)
                 Dim pilotratingId = CType(jsonobj1.Item("data")("vatsim")("pilotrating")("id"), String)
                 Dim pilotratingLong = CType(jsonobj1.Item("data")("vatsim")("pilotrating")("long"), String)
-                Dim pilotratingShort = CType(jsonobj1.Item("data")("vatsim")("pilotrating")("ATPL"), String)
+                Dim pilotratingShort = CType(jsonobj1.Item("data")("vatsim")("pilotrating")("short"), String)
                 Dim VatSearchDsCID As String = String.Empty
                 VatSearchDsCID = "SELECT ID FROM STATS WHERE VATID=@VatId"
                 Dim dtvatsearchDsCID As System.Data.DataTable = New System.Data.DataTable
