@@ -7,8 +7,8 @@ Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json
 
 ''' <summary>
-''' Session("finaldt") holds the merged flights. Paging postbacks rebind from it and do not fetch
-''' again.
+''' Session("finaldt") holds the merged flights. A fresh load builds it anew; paging postbacks rebind
+''' from it and do not fetch again.
 ''' </summary>
 Public Class AirlineStatistics
     Inherits System.Web.UI.Page
@@ -48,6 +48,7 @@ Public Class AirlineStatistics
         Dim SQL As String = "SELECT DISTINCT VATID FROM STATS"
         Dim DA As New SqlDataAdapter(SQL, cnn)
         Dim finaldt As DataTable
+        Session("finaldt") = Nothing
         DT.Clear()
         Try
             DA.Fill(DT)

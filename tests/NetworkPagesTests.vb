@@ -52,12 +52,15 @@ Public Class AirlineStatisticsTests
         For Each vatid In {"1000001", "1000002"}
             If Site.Row("SELECT ID FROM STATS WHERE VATID=$0", vatid) Is Nothing Then Site.Row("INSERT INTO STATS(VATID) VALUES($0)", vatid)
         Next
-        Dim html = New Site().Get("AirlineStatistics")
-        For Each route In {"SFO LAX ANA1", "LAX SFO ANA2", "JFK BOS ANA4", "BOS JFK ANA5", "ORD DTW BEN1"}
-            Assert.Single(Regex.Matches(html, route))
-        Next
-        For Each route In {"PAO SQL ANA3", "SEA ANC ANA6", "DPA UGN BEN2"}
-            Assert.DoesNotContain(route, html)
+        ' A second visit in the same session shows the same rows.
+        Dim browser As New Site()
+        For Each html In {browser.Get("AirlineStatistics"), browser.Get("AirlineStatistics")}
+            For Each route In {"SFO LAX ANA1", "LAX SFO ANA2", "JFK BOS ANA4", "BOS JFK ANA5", "ORD DTW BEN1"}
+                Assert.Single(Regex.Matches(html, route))
+            Next
+            For Each route In {"PAO SQL ANA3", "SEA ANC ANA6", "DPA UGN BEN2"}
+                Assert.DoesNotContain(route, html)
+            Next
         Next
     End Sub
 End Class
