@@ -44,10 +44,10 @@ Public Class CallSignRequest
             End Try
         End If
         If txtcallsign.Enabled = True Then
-            If txtcallsign.Text.Length < 2 Then
+            If txtcallsign.Text.Length < 2 Or txtcallsign.Text.Length > 4 Then
                 ExistErrors = True
                 StringError &= "Callsign requested must be between 2 and 4 characters."
-            ElseIf CInt(txtcallsign.Text) < 11 Then
+            ElseIf Not Integer.TryParse(txtcallsign.Text, Nothing) OrElse CInt(txtcallsign.Text) < 11 Then
                 ExistErrors = True
                 StringError &= "Requested Callsign is reserved, must be between 2 and 4 characters and greater than 10."
             Else
@@ -106,6 +106,19 @@ Public Class CallSignRequest
 
                 Else
                     RequestCallsign = txtcallsign.Text
+                    tesxt = "SELECT ID FROM STATS WHERE CALLSIGN=@callsign"
+                    Dim dtc As New DataTable
+                    Dim daexc As New SqlClient.SqlDataAdapter(tesxt, cnn)
+                    daexc.SelectCommand.Parameters.AddWithValue("@callsign", "JALTETOR" & RequestCallsign)
+                    daexc.Fill(dtc)
+                    If dtc.Rows.Count > 0 Then
+                        btnclosedialog.CssClass = btnclosedialog.CssClass & " btn-danger"
+                        btnclosedialog.Text = "Try Again"
+                        ptextmodal.Text = "The Callsign requested is already assigned to a member. " & _
+                            "Please request another callsign to proceede with the application... "
+                        ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), "myscript", "$('#modalalerts').modal({backdrop: 'static', keyboard: false});$('#modalalerts').modal('show');", True)
+                        Exit Sub
+                    End If
                 End If
 
 
@@ -175,7 +188,11 @@ Public Class CallSignRequest
                         con.Open()
                         cmd.ExecuteNonQuery()
                     Catch ex As Exception
-
+                        btnclosedialog.CssClass = btnclosedialog.CssClass & " btn-danger"
+                        btnclosedialog.Text = "Try Again"
+                        ptextmodal.Text = "Your application could not be stored. Please try again later... "
+                        ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), "myscript", "$('#modalalerts').modal({backdrop: 'static', keyboard: false});$('#modalalerts').modal('show');", True)
+                        Exit Sub
                     Finally
                         con.Close()
                     End Try

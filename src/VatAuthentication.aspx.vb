@@ -10,7 +10,7 @@ Public Class VatAuthentication
     Dim cnn As String = ConfigurationManager.AppSettings("cnx").ToString
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not IsPostBack Then
-            If IsNothing(Request.QueryString("code")) = False Or IsNothing(Session("DiscordId")) = False Then
+            If IsNothing(Request.QueryString("code")) = False And IsNothing(Session("DiscordId")) = False Then
                 VatsimLinked(Session("DiscordId"))
             End If
 
@@ -20,7 +20,7 @@ Public Class VatAuthentication
         Dim errormsg As String = Nothing
         Dim response As System.Net.HttpWebResponse = Nothing
 
-        Dim resp As HttpWebResponse
+        Dim resp As HttpWebResponse = Nothing
         Dim sr As StreamReader
         Dim jsonresponse As String
 
@@ -128,6 +128,9 @@ Public Class VatAuthentication
             End If
         Catch xd As Exception
             errormsg = xd.Message
+        Finally
+            If Not IsNothing(resp) Then resp.Close()
+            If Not IsNothing(response) Then response.Close()
         End Try
 
         If IsNothing(errormsg) = True Then

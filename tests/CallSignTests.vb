@@ -48,6 +48,7 @@ Public Class CallSignTests
     <Fact>
     Public Sub RefusalsShowTheModalAndStoreNothing()
         Site.Member("1000002", "JALTETOR22", email:="ben.okafor@example.com")
+        Site.Row("DELETE FROM STATS WHERE VATID='1000004'")
         Dim count = Site.Row("SELECT count(*) FROM STATS")(0)
         Dim browser As New Site()
         browser.Get("APICallSignRequest")
@@ -57,12 +58,23 @@ Public Class CallSignTests
                              ({"txtemail", "not an email"}, "Invalid Email Address"),
                              ({"txtcallsign", "10"}, "Requested Callsign is reserved"),
                              ({"txtcallsign", "0123"}, "Call sign cannot start with 0"),
+                             ({"txtcallsign", "ab12"}, "Requested Callsign is reserved"),
+                             ({"txtcallsign", "22"}, "Callsign requested is already assigned"),
                              ({"txtemail", "Ben.Okafor@example.com"}, "email address entered is already registered"),
                              ({"txtvatsimid", "9999999"}, "VATSIM ID entered does not exist")}
             Apply(browser, "1000004", "7002", "applicant7002@example.com", refusal.Item1)
             Assert.Contains(refusal.Item2, browser.Find("ptextmodal"))
             Assert.Contains("$('#modalalerts').modal('show')", browser.Html)
         Next
+        ' A database that refuses the new row: refused too, and nothing is mailed.
+        Site.Row("CREATE TRIGGER refuse_insert BEFORE INSERT ON STATS BEGIN SELECT RAISE(ABORT, 'insert refused'); END")
+        Try
+            Apply(browser, "1000004", "7002", "applicant7002@example.com")
+        Finally
+            Site.Row("DROP TRIGGER refuse_insert")
+        End Try
+        Assert.Contains("could not be stored", browser.Find("ptextmodal"))
+        Assert.Empty(Mails("JALTETOR7002"))
         Assert.Equal(count, Site.Row("SELECT count(*) FROM STATS")(0))
         Assert.Null(Site.Row("SELECT ID FROM STATS WHERE CALLSIGN='JALTETOR7002'"))
     End Sub
