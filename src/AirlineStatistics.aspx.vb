@@ -75,7 +75,7 @@ Public Class AirlineStatistics
                         ' Keeps the first row of each Route, giving one flight per route per
                         ' pilot.
                         Dim querynew = From b In results
-                                       Group b By grp = b.Field(Of String)("Route").ToString Into Group
+                                       Group b By grp = b.Field(Of String)("Route") Into Group
                                        Select Group.First()
 
                         finaldt = (querynew).CopyToDataTable()
@@ -89,13 +89,15 @@ Public Class AirlineStatistics
                         Dim mydt As DataTable = Session("finaldt")
                         Dim filtered = From rw In finaldt.AsEnumerable
                                        Take finaldt.Rows.Count
-                                       Where rw.Item("filed") > "1/11/2022" AndAlso rw.Item("flight_type") = "IFR"
+                                       Where rw.Item("filed") > #1/11/2022# AndAlso rw.Item("flight_type") = "IFR"
                         ' mydt has no primary key, so every matching row is appended rather than
                         ' merged.
                         filtered.CopyToDataTable(mydt, LoadOption.OverwriteChanges)
                         Session("finaldt") = mydt
                     Catch ex As Exception
 
+                    Finally
+                        If Not IsNothing(getresponse) Then getresponse.Close()
                     End Try
                 Next
             End If

@@ -78,18 +78,18 @@ Partial Public Class FMap
                             .remarks = JObject.Parse(responseData)("pilots")(x)("flight_plan")("remarks")
 
                             ' These endpoints are fixed and do not come from .departure or
-                            ' .arrival. Numbers become strings in the current culture, so the
-                            ' decimal separator follows it.
-                            frommylat.Value = 37.62
-                            frommylong.Value = -122.37
+                            ' .arrival. Numbers are written with a dot as the decimal separator,
+                            ' whatever the current culture.
+                            frommylat.Value = "37.62"
+                            frommylong.Value = "-122.37"
                             frommylbl.Value = "KSFO"
 
-                            tomylat.Value = 25.25
-                            tomylong.Value = -81.18
+                            tomylat.Value = "28.43"
+                            tomylong.Value = "-81.31"
                             tolbl.Value = "KMCO"
 
-                            plane_latitud.Value = .latitud
-                            plane_longitud.Value = .longitud
+                            plane_latitud.Value = .latitud.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                            plane_longitud.Value = .longitud.ToString(System.Globalization.CultureInfo.InvariantCulture)
                             plane_info.Value = .fplan_aircraftshort
                             ' Rounds up to the next quarter: 45 gives 90, 135 gives 180 and 200
                             ' gives 270. Anything from 271 to 359, or outside 0 to 359, gives 0.
@@ -113,6 +113,8 @@ Partial Public Class FMap
             End If
         Catch ex As Exception
 
+        Finally
+            If Not IsNothing(resp) Then resp.Close()
         End Try
 
         ' Returns True whether the flight was found, was missing, or the request failed.

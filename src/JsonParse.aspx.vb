@@ -190,10 +190,10 @@ Public Class JsonParse
             Dim pilotslist = JObject.Parse(Flights).Item("results").ToObject(Of DataTable)
 
             ' Keeps only the first plan for each distinct Route, in order of first appearance. For
-            ' example, routes A, B, A give two rows. A plan with no Route value, or an empty
-            ' results list, throws here, and the grid is not bound.
+            ' example, routes A, B, A give two rows. An empty results list throws here, and the grid
+            ' is not bound.
             Dim query = (From a In pilotslist
-                         Group a By IDn = a.Field(Of String)("Route").ToString Into Group
+                         Group a By IDn = a.Field(Of String)("Route") Into Group
                         Select Group.First()).CopyToDataTable()
 
 
@@ -209,6 +209,8 @@ Public Class JsonParse
         Catch ex As Exception
 
 
+        Finally
+            If Not IsNothing(reqResponse) Then reqResponse.Close()
         End Try
 
 
@@ -218,8 +220,10 @@ Public Class JsonParse
 
     Private Function FillFlights()
         Dim dv As DataView
-        ' If the session has expired, Session("dt") is Nothing and this line throws.
-        dv = TryCast(Session("dt"), DataTable).DefaultView
+        ' If the session has expired, Session("dt") is Nothing, and an empty table binds.
+        Dim flights As DataTable = TryCast(Session("dt"), DataTable)
+        If flights Is Nothing Then flights = New DataTable
+        dv = flights.DefaultView
         GridView1.DataSource = dv
         GridView1.DataBind()
         Return True

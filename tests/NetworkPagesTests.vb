@@ -26,6 +26,11 @@ Public Class ProfileTests
         Assert.Contains("SEA ANC ANA6", site.Html)
         Assert.Contains("BFI PAE ANA7", site.Html)
         Assert.DoesNotContain("SFO LAX ANA1", site.Html)
+        ' Paging in a session that no longer holds the table keeps the page, with no rows.
+        Dim expired As New Site() With {.Html = site.Html, .Url = site.Url}
+        expired.PostBack("$GridView1", "__EVENTARGUMENT", "Page$1")
+        Assert.Equal("840.25", expired.Find("Label5"))
+        Assert.DoesNotContain("SFO LAX ANA1", expired.Html)
     End Sub
 
     <Fact>
@@ -76,6 +81,7 @@ Public Class LiveMapTests
         Assert.Equal("180", site.Find("plane_hdg"))
         Assert.Equal("KSFO", site.Find("frommylbl"))
         Assert.Equal("KMCO", site.Find("tolbl"))
+        Assert.Equal({"28.43", "-81.31"}, {site.Find("tomylat"), site.Find("tomylong")})
     End Sub
 
     <Fact>
