@@ -64,7 +64,7 @@ Public Class PilotScores
                 .DataBind()
             End With
         Catch ex As Exception
-
+            ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "alerta", "alert('" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", True)
         End Try
         Return True
     End Function
@@ -104,7 +104,7 @@ Public Class PilotScores
                                 Try
                                     dap.Fill(dup)
                                 Catch exup As Exception
-                                    ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "alerta", "alert('" & exup.Message & "');", True)
+                                    ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "alerta", "alert('" & HttpUtility.JavaScriptStringEncode(exup.Message) & "');", True)
                                 End Try
                             End If
                         End If
@@ -113,7 +113,7 @@ Public Class PilotScores
             End If
 
         Catch ex As Exception
-            ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "alerta", "alert('" & ex.Message & "');", True)
+            ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "alerta", "alert('" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", True)
         End Try
         Return True
     End Function
@@ -139,6 +139,8 @@ Public Class PilotScores
             'No data on vatsim about you!!
             ratings = Nothing
             Return ratings
+        Finally
+            If Not IsNothing(response) Then response.Close()
         End Try
     End Function
     Private Sub GridView1_PageIndexChanging(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewPageEventArgs) Handles GridView1.PageIndexChanging
@@ -169,6 +171,8 @@ Public Class PilotScores
                     da.Fill(dt)
                     PullGrid()
                 Catch Exdelete As Exception
+                    errtext.InnerText = "The pilot could not be deleted. Please try again... "
+                    ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                 End Try
             Case "EditPilot"
                 Session("ID") = e.CommandArgument.ToString
@@ -222,6 +226,8 @@ Public Class PilotScores
             'No data on vatsim about you!!
             pr = Nothing
             vatsimstatus = False
+        Finally
+            If Not IsNothing(response) Then response.Close()
         End Try
         Return vatsimstatus
     End Function
@@ -339,6 +345,7 @@ Public Class PilotScores
         sqlstring = "delete from stats where ID=@id"
         Dim cmd As SqlCommand = New SqlCommand
         Dim cn As SqlConnection = New SqlConnection(cnn)
+        Dim tran As SqlTransaction = Nothing
         cmd.CommandTimeout = 0
         cmd.CommandText = sqlstring
         cmd.Connection = cn
@@ -346,6 +353,8 @@ Public Class PilotScores
         cmd.Parameters.AddWithValue("@id", Convert.ToString(Session("ID")))
         Try
             cn.Open()
+            tran = cn.BeginTransaction()
+            cmd.Transaction = tran
             cmd.ExecuteNonQuery()
 
             sqlstring = "insert into stats(CALLSIGN,FULLNAME,VATID,EMAIL,HRS_PILOT,HRS_ATC,DISCORD) values(@callsign,@fullname,@vatid,@email,@hrspilot,@hrsatc,@discord)"
@@ -359,11 +368,14 @@ Public Class PilotScores
             cmd.Parameters.AddWithValue("@hrsatc", If(pr.hrsatc, ""))
             cmd.Parameters.AddWithValue("@discord", discordid)
             cmd.ExecuteNonQuery()
+            tran.Commit()
             PullGrid()
             Dim dialog As String = "$('#errores').modal('hide');$('#editingproperties').modal('hide');$('body').removeClass('modal-open');$('.modal-backdrop').remove();"
             ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "dialog", dialog, True)
         Catch ex As Exception
-
+            If Not IsNothing(tran) Then tran.Rollback()
+            errtext.InnerText = "The pilot details could not be saved. Please try again... "
+            ScriptManager.RegisterClientScriptBlock(Me, [GetType](), "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
         Finally
             cn.Close()
         End Try

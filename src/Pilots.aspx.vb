@@ -53,7 +53,7 @@ Public Class Pilots
 
             lblttlmembers.Text = "Total Members Registerd in Club: " & dt.Rows.Count
         Catch ex As Exception
-
+            ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "alerta", "alert('" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", True)
         End Try
 
 
@@ -93,7 +93,7 @@ Public Class Pilots
                                 Try
                                     dba1.Fill(dt1)
                                 Catch ex As Exception
-                                    ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "alerta", "alert('" & ex.Message & "');", True)
+                                    ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "alerta", "alert('" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", True)
                                 End Try
                             End If
                         End If
@@ -103,7 +103,7 @@ Public Class Pilots
             End If
 
         Catch ex As Exception
-            ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "alerta", "alert('" & ex.Message & "');", True)
+            ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "alerta", "alert('" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", True)
         End Try
 
 
@@ -130,6 +130,8 @@ Public Class Pilots
 
         Catch ex As Exception
             prt = Nothing
+        Finally
+            If Not IsNothing(response) Then response.Close()
         End Try
 
         Return prt
@@ -164,7 +166,8 @@ Public Class Pilots
                     dba.Fill(dt)
                     PullGrid()
                 Catch ex As Exception
-
+                    errtext.InnerText = "The pilot could not be deleted. Please try again... "
+                    ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                 End Try
 
             Case "EditPilot"
@@ -229,6 +232,8 @@ Public Class Pilots
         Catch ex As Exception
             pr = Nothing
             CheckVatsimIdExist = False
+        Finally
+            If Not IsNothing(response) Then response.Close()
         End Try
     End Function
 
@@ -274,7 +279,7 @@ Public Class Pilots
 
         Dim vatsimid As Boolean = CheckVatsimIdExist(txtvatid.Text)
         If vatsimid = False Then
-            errtext.InnerText = "The VATSIM ID entered does not exist.<br/>Please enter a valid VATSIM Id to proceede with the application... "
+            errtext.InnerHtml = "The VATSIM ID entered does not exist.<br/>Please enter a valid VATSIM Id to proceede with the application... "
             ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
             Exit Sub
         End If
@@ -291,7 +296,7 @@ Public Class Pilots
             dbavatid.Fill(dtvatid)
             If dtvatid.Rows.Count > 0 Then
                 If dtvatid.Rows(0)("ID").ToString <> Session("ID") Then
-                    errtext.InnerText = "The VATSIM ID entered is already registered in our Database.<br/>Please enter a non registered and a valid VATSIM Id to proceede with the update... "
+                    errtext.InnerHtml = "The VATSIM ID entered is already registered in our Database.<br/>Please enter a non registered and a valid VATSIM Id to proceede with the update... "
                     ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                     Exit Sub
                 End If
@@ -312,7 +317,7 @@ Public Class Pilots
             dbademail.Fill(tdemail)
             If tdemail.Rows.Count > 0 Then
                 If tdemail.Rows(0)("ID").ToString <> Session("ID") Then
-                    errtext.InnerText = "The email address is already registered in our Database.<br/>Please enter a non registered email address to proceede with update... "
+                    errtext.InnerHtml = "The email address is already registered in our Database.<br/>Please enter a non registered email address to proceede with update... "
                     ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                     Exit Sub
                 End If
@@ -332,7 +337,7 @@ Public Class Pilots
             dbaCallsign.Fill(tdcallsign)
             If tdcallsign.Rows.Count > 0 Then
                 If tdcallsign.Rows(0)("ID").ToString <> Session("ID") Then
-                    errtext.InnerText = "The callsign is already registered in our Database.<br/>Please enter a non registered callsign to proceede with update... "
+                    errtext.InnerHtml = "The callsign is already registered in our Database.<br/>Please enter a non registered callsign to proceede with update... "
                     ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                     Exit Sub
                 End If
@@ -351,7 +356,7 @@ Public Class Pilots
         dbaemailx.Fill(tdemailx)
         If tdemailx.Rows.Count > 0 Then
             If tdemailx.Rows(0)("ID").ToString <> Session("ID") Then
-                errtext.InnerText = "The email address entered is already registered in our Database.<br/>Please enter a non registered email adddress to proceede with the application... "
+                errtext.InnerHtml = "The email address entered is already registered in our Database.<br/>Please enter a non registered email adddress to proceede with the application... "
                 ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                 Exit Sub
             End If
@@ -364,6 +369,7 @@ Public Class Pilots
 
         Dim oCmd As New SqlCommand
         Dim cnndb As New SqlConnection(cnn)
+        Dim oTran As SqlTransaction = Nothing
         oCmd.CommandTimeout = 0
         oCmd.CommandText = ssql
         oCmd.Connection = cnndb
@@ -371,6 +377,8 @@ Public Class Pilots
         oCmd.Parameters.AddWithValue("@id", Convert.ToString(Session("ID")))
         Try
             cnndb.Open()
+            oTran = cnndb.BeginTransaction()
+            oCmd.Transaction = oTran
             oCmd.ExecuteNonQuery()
             'insert new record
             ssql = "insert into stats(CALLSIGN,FULLNAME,VATID,EMAIL,HRS_PILOT,HRS_ATC,DISCORD) " &
@@ -385,12 +393,15 @@ Public Class Pilots
             oCmd.Parameters.AddWithValue("@hrsatc", If(pr.hrsatc, ""))
             oCmd.Parameters.AddWithValue("@discord", txtdiscord.Text)
             oCmd.ExecuteNonQuery()
+            oTran.Commit()
             PullGrid()
 
             Dim closedialog As String = "$('#errores').modal('hide');$('#editingproperties').modal('hide');$('body').removeClass('modal-open');$('.modal-backdrop').remove();"
             ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), "dialog", closedialog, True)
         Catch ex As Exception
-
+            If Not IsNothing(oTran) Then oTran.Rollback()
+            errtext.InnerText = "The pilot details could not be saved. Please try again... "
+            ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
         Finally
             cnndb.Close()
         End Try

@@ -67,12 +67,7 @@ Public Class CallSignTests
             Assert.Contains("$('#modalalerts').modal('show')", browser.Html)
         Next
         ' A database that refuses the new row: refused too, and nothing is mailed.
-        Site.Row("CREATE TRIGGER refuse_insert BEFORE INSERT ON STATS BEGIN SELECT RAISE(ABORT, 'insert refused'); END")
-        Try
-            Apply(browser, "1000004", "7002", "applicant7002@example.com")
-        Finally
-            Site.Row("DROP TRIGGER refuse_insert")
-        End Try
+        Site.RefusingInserts(Sub() Apply(browser, "1000004", "7002", "applicant7002@example.com"))
         Assert.Contains("could not be stored", browser.Find("ptextmodal"))
         Assert.Empty(Mails("JALTETOR7002"))
         Assert.Equal(count, Site.Row("SELECT count(*) FROM STATS")(0))

@@ -90,6 +90,9 @@ Public Class PilotScoresTests
             Assert.Contains(refusal.Item2, browser.Find("errtext"))
             Assert.Contains("$('#errores').modal('show')", browser.Html)
         Next
+        ' A database that refuses the new row keeps the old one, and says so.
+        Site.RefusingInserts(Sub() browser.PostBack("btnupdatedetails", "txtvatid", "1000004", "txtcallsign", "44", "txtname", "Dmitri"))
+        Assert.Contains("could not be saved", browser.Find("errtext"))
         Assert.Equal("JALTETOR44", CStr(Site.Row("SELECT CALLSIGN FROM STATS WHERE ID=$0", id)(0)))
     End Sub
 
@@ -145,6 +148,9 @@ Public Class PilotsTests
             Assert.Contains(refusal.Item2, browser.Find("errtext"))
             Assert.Contains("$('#errores').modal('show')", browser.Html)
         Next
+        ' A database that refuses the new row keeps the old one, and says so.
+        Site.RefusingInserts(Sub() browser.PostBack("btnupdatedetails", valid))
+        Assert.Contains("could not be saved", browser.Find("errtext"))
         Assert.Equal("JALTETOR44", CStr(Site.Row("SELECT CALLSIGN FROM STATS WHERE ID=$0", id)(0)))
     End Sub
 End Class

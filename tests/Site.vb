@@ -92,6 +92,16 @@ Public Class Site
         Return CStr(Row("SELECT ID FROM STATS WHERE VATID=$0", vatid)(0))
     End Function
 
+    ''' <summary>Runs the action while the database refuses every new row in STATS.</summary>
+    Public Shared Sub RefusingInserts(action As Action)
+        Row("CREATE TRIGGER refuse_insert BEFORE INSERT ON STATS BEGIN SELECT RAISE(ABORT, 'insert refused'); END")
+        Try
+            action()
+        Finally
+            Row("DROP TRIGGER refuse_insert")
+        End Try
+    End Sub
+
     Public Function SignedIn() As Boolean
         Return Cookies.GetCookies(New Uri(Root)).Any(Function(c) c.Name.EndsWith("AUTH"))
     End Function
