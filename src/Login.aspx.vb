@@ -71,7 +71,6 @@ Public Class login
                 reader.Close()
 
 
-                HashString(pwd)
                 ' Password first, then salt: this must match InsertUser, or no stored hash will
                 ' ever match.
                 Dim hashedPwd As String = HashString($"{pwd}{salt}")
