@@ -27,7 +27,7 @@ Public Class CallSignRequest
 
         Dim ExistErrors As Boolean = False
         Dim RequestCallsign As String = String.Empty
-        Dim tesxt As String = String.Empty
+        Dim sqlstring As String = String.Empty
 
         If txtfirstname.Text.Length < 2 Then ExistErrors = True : StringError &= "Full Name cannot be blank. "
         If txtlastname.Text.Length < 2 Then ExistErrors = True : StringError &= "Discord ID cannot be blank. "
@@ -70,10 +70,10 @@ Public Class CallSignRequest
             ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), "myscript", "$('#modalalerts').modal({backdrop: 'static', keyboard: false});$('#modalalerts').modal('show');", True)
             Exit Sub
         Else
-            tesxt = "SELECT ID FROM STATS WHERE lower(email)=@email"
+            sqlstring = "SELECT ID FROM STATS WHERE lower(email)=@email"
 
             Dim dt As New DataTable
-            Dim daex As New SqlClient.SqlDataAdapter(tesxt, cnn)
+            Dim daex As New SqlClient.SqlDataAdapter(sqlstring, cnn)
             daex.SelectCommand.Parameters.AddWithValue("@email", LCase(txtemail.Text))
             dt.Clear()
             daex.Fill(dt)
@@ -91,14 +91,14 @@ Public Class CallSignRequest
 
                     Randomize()
                     Dim numero As New Random
-                    Dim cllfixtmpt As Integer
+                    Dim randomnumber As Integer
                     Dim dt1 As DataTable
                     Do
-1:                      cllfixtmpt = numero.Next(11, 9999)
-                        RequestCallsign = cllfixtmpt.ToString
-                        tesxt = "SELECT ID FROM STATS WHERE CALLSIGN='JALTETOR" & RequestCallsign & "'"
+                        randomnumber = numero.Next(11, 9999)
+                        RequestCallsign = randomnumber.ToString
+                        sqlstring = "SELECT ID FROM STATS WHERE CALLSIGN='JALTETOR" & RequestCallsign & "'"
                         dt1 = New DataTable
-                        Dim daex1 As New SqlClient.SqlDataAdapter(tesxt, cnn)
+                        Dim daex1 As New SqlClient.SqlDataAdapter(sqlstring, cnn)
                         dt1.Clear()
                         daex1.Fill(dt1)
                     Loop While dt1.Rows.Count > 0
@@ -106,9 +106,9 @@ Public Class CallSignRequest
 
                 Else
                     RequestCallsign = txtcallsign.Text
-                    tesxt = "SELECT ID FROM STATS WHERE CALLSIGN=@callsign"
+                    sqlstring = "SELECT ID FROM STATS WHERE CALLSIGN=@callsign"
                     Dim dtc As New DataTable
-                    Dim daexc As New SqlClient.SqlDataAdapter(tesxt, cnn)
+                    Dim daexc As New SqlClient.SqlDataAdapter(sqlstring, cnn)
                     daexc.SelectCommand.Parameters.AddWithValue("@callsign", "JALTETOR" & RequestCallsign)
                     daexc.Fill(dtc)
                     If dtc.Rows.Count > 0 Then
@@ -130,22 +130,20 @@ Public Class CallSignRequest
                     ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), "myscript", "$('#modalalerts').modal({backdrop: 'static', keyboard: false});$('#modalalerts').modal('show');", True)
                     Exit Sub
                 Else
-                    tesxt = "SELECT ID FROM STATS WHERE VATID=@vatid"
+                    sqlstring = "SELECT ID FROM STATS WHERE VATID=@vatid"
                     Dim dtv As New DataTable
-                    Dim daexv As New SqlClient.SqlDataAdapter(tesxt, cnn)
+                    Dim daexv As New SqlClient.SqlDataAdapter(sqlstring, cnn)
                     daexv.SelectCommand.Parameters.AddWithValue("@vatid", txtvatsimid.Text)
                     dtv.Clear()
                     Try
                         daexv.Fill(dtv)
                         If dtv.Rows.Count > 0 Then
-                            Dim updname As String = txtfirstname.Text
-
-                            tesxt = "UPDATE STATS SET CALLSIGN=@callsign, FULLNAME=@fullname,EMAIL=@email " & _
+                            sqlstring = "UPDATE STATS SET CALLSIGN=@callsign, FULLNAME=@fullname,EMAIL=@email " & _
                             "WHERE ID=@id"
                             Dim dt1 As New DataTable
-                            Dim daex1 As New SqlClient.SqlDataAdapter(tesxt, cnn)
+                            Dim daex1 As New SqlClient.SqlDataAdapter(sqlstring, cnn)
                             daex1.SelectCommand.Parameters.AddWithValue("@callsign", "JALTETOR" & RequestCallsign)
-                            daex1.SelectCommand.Parameters.AddWithValue("@fullname", updname)
+                            daex1.SelectCommand.Parameters.AddWithValue("@fullname", txtfirstname.Text)
                             daex1.SelectCommand.Parameters.AddWithValue("@email", txtemail.Text)
                             daex1.SelectCommand.Parameters.AddWithValue("@id", dtv.Rows(0)("id").ToString)
                             dt1.Clear()
@@ -167,17 +165,16 @@ Public Class CallSignRequest
                     "<strong>JALTETOR" & RequestCallsign & "</strong><br/>Your free to use this call sign for fly on the VATSIM Network and Identify yourself with other Members and Staff at torvevia.example. " & _
                     "While flying with your callsign on the VATSIM Netwrok remember to mantain the VATSIM code of conduct and professionality."
 
-                    Dim fsname As String = txtfirstname.Text
-                    tesxt = "insert into stats(CALLSIGN,FULLNAME,VATID,EMAIL,HRS_PILOT,HRS_ATC,DISCORD) " & _
+                    sqlstring = "insert into stats(CALLSIGN,FULLNAME,VATID,EMAIL,HRS_PILOT,HRS_ATC,DISCORD) " & _
                         "values(@callsign,@fullname,@vatid,@email,@hrspilot,@hrsatc,@discord)"
                     Dim cmd As New SqlClient.SqlCommand
                     Dim con As New SqlClient.SqlConnection(cnn)
                     cmd.CommandTimeout = 0
-                    cmd.CommandText = tesxt
+                    cmd.CommandText = sqlstring
                     cmd.Connection = con
                     cmd.CommandType = CommandType.Text
                     cmd.Parameters.AddWithValue("@callsign", "JALTETOR" & RequestCallsign)
-                    cmd.Parameters.AddWithValue("@fullname", fsname)
+                    cmd.Parameters.AddWithValue("@fullname", txtfirstname.Text)
                     cmd.Parameters.AddWithValue("@vatid", txtvatsimid.Text)
                     cmd.Parameters.AddWithValue("@email", txtemail.Text)
                     cmd.Parameters.AddWithValue("@hrspilot", If(pr.hrspilot, String.Empty))
@@ -199,7 +196,7 @@ Public Class CallSignRequest
 
                 End If
 Valkata:
-2:              lblmessage.Visible = True
+                lblmessage.Visible = True
                 EmailTeamAndUser(RequestCallsign)
                 btnrequest.Visible = False
                 txtcallsign.Enabled = False
@@ -220,7 +217,7 @@ Valkata:
     End Sub
 
     Private Sub lnkcheked_Click(sender As Object, e As EventArgs) Handles lnkcheked.Click
-        If InStr(lnkcheked.CssClass.ToString, " fa-toggle-off") > 0 Then
+        If InStr(lnkcheked.CssClass, " fa-toggle-off") > 0 Then
             lnkcheked.CssClass = lnkcheked.CssClass & " fa-toggle-on"
             lnkcheked.CssClass = lnkcheked.CssClass.Replace(" fa-toggle-off", "")
             txtcallsign.Text = String.Empty
