@@ -20,11 +20,11 @@ Public Class ServiceOperations
     Public Function GetVatsimRatingInfo(ByVal DiscordId As String) As String
         Dim info = String.Empty
         Dim dataTable As System.Data.DataTable = New System.Data.DataTable
-        Dim dataAdapterCountry As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
-        dataAdapterCountry.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
+        Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
+        dataAdapter.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
         dataTable.Clear()
         Try
-            dataAdapterCountry.Fill(dataTable)
+            dataAdapter.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
                 Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/")
                 request.Method = "GET"
@@ -52,11 +52,11 @@ Public Class ServiceOperations
     Public Function GetVatsimHrsInfo(ByVal DiscordId As String) As String
         Dim info = String.Empty
         Dim dataTable As System.Data.DataTable = New System.Data.DataTable
-        Dim dataAdapterCountry As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
-        dataAdapterCountry.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
+        Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
+        dataAdapter.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
         dataTable.Clear()
         Try
-            dataAdapterCountry.Fill(dataTable)
+            dataAdapter.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
                 Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/rating_times/")
                 request.Method = "GET"
@@ -84,11 +84,11 @@ Public Class ServiceOperations
     Public Function GetLatestFlightPlan(ByVal DiscordId As String) As String
         Dim info = String.Empty
         Dim dataTable As System.Data.DataTable = New System.Data.DataTable
-        Dim dataAdapterCountry As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
-        dataAdapterCountry.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
+        Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
+        dataAdapter.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
         dataTable.Clear()
         Try
-            dataAdapterCountry.Fill(dataTable)
+            dataAdapter.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
                 Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/flight_plans/?page=1&page_size=1")
                 request.Method = "GET"
@@ -140,11 +140,11 @@ Public Class ServiceOperations
     Public Function GetAllFlighPlans(ByVal DiscordId As String) As String
         Dim info = String.Empty
         Dim dataTable As System.Data.DataTable = New System.Data.DataTable
-        Dim dataAdapterCountry As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
-        dataAdapterCountry.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
+        Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
+        dataAdapter.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
         dataTable.Clear()
         Try
-            dataAdapterCountry.Fill(dataTable)
+            dataAdapter.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
                 Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/flight_plans/")
                 request.Method = "GET"
@@ -172,11 +172,11 @@ Public Class ServiceOperations
     Public Function GetAllATCSessions(ByVal DiscordId As String) As String
         Dim info = String.Empty
         Dim dataTable As System.Data.DataTable = New System.Data.DataTable
-        Dim dataAdapterCountry As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
-        dataAdapterCountry.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
+        Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
+        dataAdapter.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
         dataTable.Clear()
         Try
-            dataAdapterCountry.Fill(dataTable)
+            dataAdapter.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
                 Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/atcsessions/")
                 request.Method = "GET"
@@ -204,11 +204,11 @@ Public Class ServiceOperations
     Public Function GetLatestATCSession(ByVal DiscordId As String) As String
         Dim info = String.Empty
         Dim dataTable As System.Data.DataTable = New System.Data.DataTable
-        Dim dataAdapterCountry As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
-        dataAdapterCountry.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
+        Dim dataAdapter As SqlDataAdapter = New SqlDataAdapter("SELECT VATID FROM STATS WHERE DISCORD_ID=@DiscordId", ConfigurationManager.AppSettings("cnx").ToString)
+        dataAdapter.SelectCommand.Parameters.AddWithValue("@DiscordId", If(DiscordId, String.Empty))
         dataTable.Clear()
         Try
-            dataAdapterCountry.Fill(dataTable)
+            dataAdapter.Fill(dataTable)
             If dataTable.Rows.Count > 0 Then
                 Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("vatsimapi") & "api/ratings/" & dataTable.Rows(0).Item("VATID").ToString & "/atcsessions/?page=1&page_size=1")
                 request.Method = "GET"

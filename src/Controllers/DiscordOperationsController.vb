@@ -15,9 +15,9 @@ Public Class DiscordOperationsController
     <HttpPost()>
     Function GetVatsimRatingInfo(ByVal DiscordId As String) As ActionResult
         Dim ServerResponse As String = String.Empty
-        Dim tesxt As String = "SELECT VATID FROM STATS WHERE DISCORD_ID=@discordid"
+        Dim sqlstring As String = "SELECT VATID FROM STATS WHERE DISCORD_ID=@discordid"
         Dim dt As New DataTable
-        Dim daex As New SqlClient.SqlDataAdapter(tesxt, System.Configuration.ConfigurationManager.AppSettings("cnx").ToString)
+        Dim daex As New SqlClient.SqlDataAdapter(sqlstring, System.Configuration.ConfigurationManager.AppSettings("cnx").ToString)
         daex.SelectCommand.Parameters.AddWithValue("@discordid", If(DiscordId, String.Empty))
         dt.Clear()
         Try
@@ -47,9 +47,9 @@ Public Class DiscordOperationsController
     <HttpPost()>
     Function GetVatsimHrsInfo(ByVal DiscordId As String) As ActionResult
         Dim ServerResponse As String = String.Empty
-        Dim tesxt As String = "SELECT VATID FROM STATS WHERE DISCORD_ID=@discordid"
+        Dim sqlstring As String = "SELECT VATID FROM STATS WHERE DISCORD_ID=@discordid"
         Dim dt As New DataTable
-        Dim daex As New SqlClient.SqlDataAdapter(tesxt, System.Configuration.ConfigurationManager.AppSettings("cnx").ToString)
+        Dim daex As New SqlClient.SqlDataAdapter(sqlstring, System.Configuration.ConfigurationManager.AppSettings("cnx").ToString)
         daex.SelectCommand.Parameters.AddWithValue("@discordid", If(DiscordId, String.Empty))
         dt.Clear()
         Try
