@@ -65,8 +65,8 @@ Public Class AirlineStatistics
                     Try
                         ' PilotFlights is a URL template, and each pilot's VATID replaces
                         ' {PilotId}.
-                        Dim bearerResponse As HttpWebRequest = WebRequest.Create(PilotFlights.Replace("{PilotId}", pilotid))
-                        getresponse = bearerResponse.GetResponse()
+                        Dim request As HttpWebRequest = WebRequest.Create(PilotFlights.Replace("{PilotId}", pilotid))
+                        getresponse = request.GetResponse()
                         Dim streamreader As StreamReader = New StreamReader(getresponse.GetResponseStream())
                         resultstring = streamreader.ReadToEnd()
                         Dim convertjson = JObject.Parse(resultstring)
@@ -78,12 +78,11 @@ Public Class AirlineStatistics
                                        Group b By grp = b.Field(Of String)("Route") Into Group
                                        Select Group.First()
 
-                        finaldt = (querynew).CopyToDataTable()
+                        finaldt = querynew.CopyToDataTable()
                         ' The first pilot that succeeds creates the session table as an empty
                         ' clone, which fixes the columns for later merges.
                         If IsNothing(Session("finaldt")) Then
-                            Dim NewT As DataTable = finaldt.Clone
-                            Session("finaldt") = NewT
+                            Session("finaldt") = finaldt.Clone
 
                         End If
                         Dim mydt As DataTable = Session("finaldt")
@@ -102,7 +101,6 @@ Public Class AirlineStatistics
                 Next
             End If
         Catch ex As Exception
-            Dim win As Exception = ex
         End Try
     End Function
 End Class
