@@ -70,7 +70,7 @@ Public Class VatAuthentication
                 Dim jsonobj1 As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(info)
                 Dim cid As String = CType(jsonobj1.Item("data")("cid"), String)
                 Dim nombre As String = CType(jsonobj1.Item("data")("personal")("name_full"), String)
-                Dim pais As String = CType(jsonobj1.Item("data")("personal")("email"), String)
+                Dim email As String = CType(jsonobj1.Item("data")("personal")("email"), String)
 
                 Dim ratingId = CType(jsonobj1.Item("data")("vatsim")("rating")("id"), String)
                 Dim ratingLong = CType(jsonobj1.Item("data")("vatsim")("rating")("long"), String)
