@@ -41,10 +41,10 @@ Public Class Pilots
                "hrs_pilot+hrs_atc as [TTL HRS],DISCORD from [dbo].[STATS] "
 
 
-        Dim dataAdater As New Data.SqlClient.SqlDataAdapter(sSQL, cnn)
+        Dim dataAdapter As New Data.SqlClient.SqlDataAdapter(sSQL, cnn)
         dt.Clear()
         Try
-            dataAdater.Fill(dt)
+            dataAdapter.Fill(dt)
             Dim dv As DataView = dt.DefaultView
             dv.Sort = "" & Session("sortexp") & " " & Session("sortorder")
 
@@ -277,8 +277,7 @@ Public Class Pilots
             Exit Sub
         End If
 
-        Dim vatsimid As Boolean = CheckVatsimIdExist(txtvatid.Text)
-        If vatsimid = False Then
+        If CheckVatsimIdExist(txtvatid.Text) = False Then
             errtext.InnerHtml = "The VATSIM ID entered does not exist.<br/>Please enter a valid VATSIM Id to proceede with the application... "
             ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
             Exit Sub
@@ -308,15 +307,15 @@ Public Class Pilots
 
         ssql = "SELECT ID FROM STATS WHERE email=@email"
 
-        Dim tdemail As DataTable = New DataTable()
+        Dim dtemail As DataTable = New DataTable()
         Dim dbademail As SqlDataAdapter = New SqlDataAdapter(ssql, cnn)
         dbademail.SelectCommand.Parameters.AddWithValue("@email", txtemail.Text)
-        tdemail.Clear()
+        dtemail.Clear()
 
         Try
-            dbademail.Fill(tdemail)
-            If tdemail.Rows.Count > 0 Then
-                If tdemail.Rows(0)("ID").ToString <> Session("ID") Then
+            dbademail.Fill(dtemail)
+            If dtemail.Rows.Count > 0 Then
+                If dtemail.Rows(0)("ID").ToString <> Session("ID") Then
                     errtext.InnerHtml = "The email address is already registered in our Database.<br/>Please enter a non registered email address to proceede with update... "
                     ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                     Exit Sub
@@ -328,15 +327,15 @@ Public Class Pilots
         End Try
 
         ssql = "SELECT ID FROM STATS WHERE callsign=@callsign"
-        Dim tdcallsign As DataTable = New DataTable()
+        Dim dtcallsign As DataTable = New DataTable()
         Dim dbaCallsign As SqlDataAdapter = New SqlDataAdapter(ssql, cnn)
         dbaCallsign.SelectCommand.Parameters.AddWithValue("@callsign", "JALTETOR" & txtcallsign.Text)
-        tdcallsign.Clear()
+        dtcallsign.Clear()
 
         Try
-            dbaCallsign.Fill(tdcallsign)
-            If tdcallsign.Rows.Count > 0 Then
-                If tdcallsign.Rows(0)("ID").ToString <> Session("ID") Then
+            dbaCallsign.Fill(dtcallsign)
+            If dtcallsign.Rows.Count > 0 Then
+                If dtcallsign.Rows(0)("ID").ToString <> Session("ID") Then
                     errtext.InnerHtml = "The callsign is already registered in our Database.<br/>Please enter a non registered callsign to proceede with update... "
                     ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                     Exit Sub
@@ -348,14 +347,14 @@ Public Class Pilots
         End Try
 
         ssql = "SELECT ID FROM STATS WHERE lower(email)=@email"
-        Dim tdemailx As DataTable = New DataTable()
+        Dim dtemailx As DataTable = New DataTable()
         Dim dbaemailx As SqlDataAdapter = New SqlDataAdapter(ssql, cnn)
         dbaemailx.SelectCommand.Parameters.AddWithValue("@email", LCase(txtemail.Text))
-        tdemailx.Clear()
+        dtemailx.Clear()
 
-        dbaemailx.Fill(tdemailx)
-        If tdemailx.Rows.Count > 0 Then
-            If tdemailx.Rows(0)("ID").ToString <> Session("ID") Then
+        dbaemailx.Fill(dtemailx)
+        If dtemailx.Rows.Count > 0 Then
+            If dtemailx.Rows(0)("ID").ToString <> Session("ID") Then
                 errtext.InnerHtml = "The email address entered is already registered in our Database.<br/>Please enter a non registered email adddress to proceede with the application... "
                 ScriptManager.RegisterClientScriptBlock(Me, Me.GetType, "myscript", "$('#errores').modal({backdrop: 'static', keyboard: false});$('#errores').modal('show');", True)
                 Exit Sub
@@ -364,7 +363,6 @@ Public Class Pilots
         End If
 
 
-        Dim ssfullname As String = txtname.Text
         ssql = "delete from stats where ID=@id"
 
         Dim oCmd As New SqlCommand
@@ -386,7 +384,7 @@ Public Class Pilots
             oCmd.CommandText = ssql
             oCmd.Parameters.Clear()
             oCmd.Parameters.AddWithValue("@callsign", "JALTETOR" & txtcallsign.Text)
-            oCmd.Parameters.AddWithValue("@fullname", ssfullname)
+            oCmd.Parameters.AddWithValue("@fullname", txtname.Text)
             oCmd.Parameters.AddWithValue("@vatid", txtvatid.Text)
             oCmd.Parameters.AddWithValue("@email", txtemail.Text)
             oCmd.Parameters.AddWithValue("@hrspilot", If(pr.hrspilot, ""))
