@@ -93,11 +93,10 @@ Public Class PilotScores
                         If dt.Rows(X)("vatid").ToString.Length > 0 Then
                             pr = GetHrsStats(dt.Rows(X)("vatid"))
                             If Not (IsNothing(pr)) Then
-                                Dim hrspilot As String = pr.hrspilot.ToString
                                 sqlstring = "update stats set hrs_pilot=@hrspilot,hrs_atc=@hrsatc where vatid=@vatid"
                                 Dim dup As New DataTable
                                 Dim dap As New SqlClient.SqlDataAdapter(sqlstring, cnn)
-                                dap.SelectCommand.Parameters.AddWithValue("@hrspilot", hrspilot)
+                                dap.SelectCommand.Parameters.AddWithValue("@hrspilot", pr.hrspilot.ToString)
                                 dap.SelectCommand.Parameters.AddWithValue("@hrsatc", If(pr.hrsatc, ""))
                                 dap.SelectCommand.Parameters.AddWithValue("@vatid", dt.Rows(X)("vatid").ToString)
                                 dup.Clear()
@@ -341,7 +340,6 @@ Public Class PilotScores
 
         End If
 
-        Dim RawName As String = txtname.Text
         sqlstring = "delete from stats where ID=@id"
         Dim cmd As SqlCommand = New SqlCommand
         Dim cn As SqlConnection = New SqlConnection(cnn)
@@ -361,7 +359,7 @@ Public Class PilotScores
             cmd.CommandText = sqlstring
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@callsign", "JALTETOR" & txtcallsign.Text)
-            cmd.Parameters.AddWithValue("@fullname", RawName)
+            cmd.Parameters.AddWithValue("@fullname", txtname.Text)
             cmd.Parameters.AddWithValue("@vatid", txtvatid.Text)
             cmd.Parameters.AddWithValue("@email", pilotemail)
             cmd.Parameters.AddWithValue("@hrspilot", If(pr.hrspilot, ""))
