@@ -187,13 +187,13 @@ Public Class JsonParse
             Dim Flights As String = ReqReader.ReadToEnd()
             Dim count As Integer = CInt(JObject.Parse(Flights).Item("count"))
 
-            Dim pilotslist = JObject.Parse(Flights).Item("results").ToObject(Of DataTable)
+            Dim flightplans = JObject.Parse(Flights).Item("results").ToObject(Of DataTable)
 
             ' Keeps only the first plan for each distinct Route, in order of first appearance. For
             ' example, routes A, B, A give two rows. An empty results list throws here, and the grid
             ' is not bound.
-            Dim query = (From a In pilotslist
-                         Group a By IDn = a.Field(Of String)("Route") Into Group
+            Dim query = (From a In flightplans
+                         Group a By route = a.Field(Of String)("Route") Into Group
                         Select Group.First()).CopyToDataTable()
 
 
